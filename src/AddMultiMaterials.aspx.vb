@@ -84,7 +84,7 @@ Partial Public Class Inventory_AddMultiMaterials
             RequestDocumentTypeID = CInt(Request.QueryString("RequestDocumentTypeID"))
         End If
         If IsNumeric(Request.QueryString("TranferDocumentTypeID")) Then
-            RequestDocumentTypeID = CInt(Request.QueryString("TranferDocumentTypeID"))
+            TranferDocumentTypeID = CInt(Request.QueryString("TranferDocumentTypeID"))
         End If
         If IsNumeric(Request.QueryString("DocumentShopID")) Then
             documentShopID = CInt(Request.QueryString("DocumentShopID"))
