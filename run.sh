@@ -16,7 +16,7 @@ start() {
   mkdir -p "$RUN"
   stop
   rm -rf "$RUN/mysql" && mkdir -p "$RUN/mysql"
-  mariadb-install-db --user="$(id -un)" --datadir="$RUN/mysql" --auth-root-authentication-method=socket >"$RUN/install-db.log"
+  mariadb-install-db --user="$(id -un)" --datadir="$RUN/mysql" --auth-root-authentication-method=socket >"$RUN/install-db.log" 2>&1
   mariadbd --no-defaults --user="$(id -un)" --datadir="$RUN/mysql" --socket="$RUN/mysqld.sock" --bind-address=127.0.0.1 --port=3306 \
     --pid-file="$RUN/mariadb.pid" >"$RUN/mariadb.log" 2>&1 &
   for _ in $(seq 60); do [ -S "$RUN/mysqld.sock" ] && break; sleep 0.5; done
