@@ -72,6 +72,21 @@ Namespace POSInventoryPOROModule
             Return True
         End Function
 
+        ''' <summary>
+        ''' Hands each row of a query to addRow; False with errMsg when the query fails.
+        ''' </summary>
+        Private Function ListRows(ByVal sql As String, ByVal addRow As Action(Of DataRow), ByRef errMsg As String, ByVal ParamArray params() As MySqlParameter) As Boolean
+            Try
+                For Each row As DataRow In objDB.List(sql, objCnn, params).Rows
+                    addRow(row)
+                Next
+                Return True
+            Catch ex As Exception
+                errMsg = ex.Message
+                Return False
+            End Try
+        End Function
+
         Public Function Material_ListMaterialGroup(ByVal docData As Document_Data, ByVal list As List(Of ListMaterialGroup_Data), ByRef errMsg As String) As Boolean
             Return ListMaterialGroup("", list, errMsg)
         End Function
@@ -81,15 +96,8 @@ Namespace POSInventoryPOROModule
         End Function
 
         Private Function ListMaterialGroup(ByVal where As String, ByVal list As List(Of ListMaterialGroup_Data), ByRef errMsg As String) As Boolean
-            Try
-                For Each row As DataRow In objDB.List("SELECT MaterialGroupID, MaterialGroupName FROM materialgroup" & where & " ORDER BY MaterialGroupID", objCnn).Rows
-                    list.Add(New ListMaterialGroup_Data With {.MaterialGroupID = row("MaterialGroupID"), .MaterialGroupName = row("MaterialGroupName")})
-                Next
-                Return True
-            Catch ex As Exception
-                errMsg = ex.Message
-                Return False
-            End Try
+            Return ListRows("SELECT MaterialGroupID, MaterialGroupName FROM materialgroup" & where & " ORDER BY MaterialGroupID",
+                Sub(row) list.Add(New ListMaterialGroup_Data With {.MaterialGroupID = row("MaterialGroupID"), .MaterialGroupName = row("MaterialGroupName")}), errMsg)
         End Function
 
         Public Function Material_ListMaterialDept(ByVal groupID As Integer, ByVal docData As Document_Data, ByVal list As List(Of ListMaterialDept_Data), ByRef errMsg As String) As Boolean
@@ -101,46 +109,32 @@ Namespace POSInventoryPOROModule
         End Function
 
         Private Function ListMaterialDept(ByVal groupID As Integer, ByVal where As String, ByVal list As List(Of ListMaterialDept_Data), ByRef errMsg As String) As Boolean
-            Try
-                For Each row As DataRow In objDB.List("SELECT d.MaterialDeptID, d.MaterialDeptName FROM materialdept d INNER JOIN materialgroup g ON g.MaterialGroupID=d.MaterialGroupID" &
-                        " WHERE d.MaterialGroupID=@MaterialGroupID" & where & " ORDER BY d.MaterialDeptID", objCnn, New MySqlParameter("@MaterialGroupID", groupID)).Rows
-                    list.Add(New ListMaterialDept_Data With {.MaterialDeptID = row("MaterialDeptID"), .MaterialDeptName = row("MaterialDeptName")})
-                Next
-                Return True
-            Catch ex As Exception
-                errMsg = ex.Message
-                Return False
-            End Try
+            Return ListRows("SELECT d.MaterialDeptID, d.MaterialDeptName FROM materialdept d INNER JOIN materialgroup g ON g.MaterialGroupID=d.MaterialGroupID" &
+                " WHERE d.MaterialGroupID=@MaterialGroupID" & where & " ORDER BY d.MaterialDeptID",
+                Sub(row) list.Add(New ListMaterialDept_Data With {.MaterialDeptID = row("MaterialDeptID"), .MaterialDeptName = row("MaterialDeptName")}),
+                errMsg, New MySqlParameter("@MaterialGroupID", groupID))
         End Function
 
         Public Function Material_ListMaterial(ByVal groupID As Integer, ByVal deptID As Integer, ByVal docData As Document_Data, ByVal list As List(Of ListMaterialDetail_Data), ByRef resultText As String) As Boolean
-            Try
-                For Each row As DataRow In objDB.List("SELECT m.MaterialID FROM materials m INNER JOIN materialdept d ON d.MaterialDeptID=m.MaterialDeptID" &
-                        " WHERE d.MaterialGroupID=@MaterialGroupID AND m.MaterialDeptID=@MaterialDeptID ORDER BY m.MaterialID", objCnn,
-                        New MySqlParameter("@MaterialGroupID", groupID), New MySqlParameter("@MaterialDeptID", deptID)).Rows
-                    list.Add(New ListMaterialDetail_Data With {.MaterialID = row("MaterialID")})
-                Next
-                Return True
-            Catch ex As Exception
-                resultText = ex.Message
-                Return False
-            End Try
+            Return ListRows("SELECT m.MaterialID FROM materials m INNER JOIN materialdept d ON d.MaterialDeptID=m.MaterialDeptID" &
+                " WHERE d.MaterialGroupID=@MaterialGroupID AND m.MaterialDeptID=@MaterialDeptID ORDER BY m.MaterialID",
+                Sub(row) list.Add(New ListMaterialDetail_Data With {.MaterialID = row("MaterialID")}),
+                resultText, New MySqlParameter("@MaterialGroupID", groupID), New MySqlParameter("@MaterialDeptID", deptID))
         End Function
 
         ''' <summary>
         ''' For each id of the comma list, in its order: the material with its unit and amount in the document (else the default unit and 0).
         ''' </summary>
         Public Function MaterialWithDocDetail_ListSelectMaterialDetail(ByVal materialIDs As String, ByVal docData As Document_Data, ByVal list As List(Of MaterialWithDocDetail_Data), ByRef resultText As String) As Boolean
-            Try
-                If materialIDs = "" Or materialIDs = "-1" Then
-                    Return True
-                End If
-                For Each row As DataRow In objDB.List("SELECT m.MaterialID, m.MaterialCode, m.MaterialName, IFNULL(d.UnitID, -1) AS AddUnitLargeID, IFNULL(d.ProductAmount, 0) AS Amount," &
-                        " u.UnitLargeID, u.UnitLargeName FROM materials m" &
-                        " LEFT JOIN docdetail d ON d.ProductID=m.MaterialID AND d.DocumentID=@DocumentID AND d.ShopID=@ShopID" &
-                        " LEFT JOIN materialunit u ON u.MaterialID=m.MaterialID AND (u.UnitLargeID=d.UnitID OR (d.UnitID IS NULL AND u.IsDefault=1))" &
-                        " WHERE FIND_IN_SET(m.MaterialID, @MaterialIDs) ORDER BY FIND_IN_SET(m.MaterialID, @MaterialIDs)", objCnn,
-                        New MySqlParameter("@DocumentID", docData.DocumentID), New MySqlParameter("@ShopID", docData.DocumentShopID), New MySqlParameter("@MaterialIDs", materialIDs)).Rows
+            If materialIDs = "" Or materialIDs = "-1" Then
+                Return True
+            End If
+            Return ListRows("SELECT m.MaterialID, m.MaterialCode, m.MaterialName, IFNULL(d.UnitID, -1) AS AddUnitLargeID, IFNULL(d.ProductAmount, 0) AS Amount," &
+                " u.UnitLargeID, u.UnitLargeName FROM materials m" &
+                " LEFT JOIN docdetail d ON d.ProductID=m.MaterialID AND d.DocumentID=@DocumentID AND d.ShopID=@ShopID" &
+                " LEFT JOIN materialunit u ON u.MaterialID=m.MaterialID AND (u.UnitLargeID=d.UnitID OR (d.UnitID IS NULL AND u.IsDefault=1))" &
+                " WHERE FIND_IN_SET(m.MaterialID, @MaterialIDs) ORDER BY FIND_IN_SET(m.MaterialID, @MaterialIDs)",
+                Sub(row)
                     Dim item As New MaterialWithDocDetail_Data
                     item.MaterialData.MaterialID = row("MaterialID")
                     item.MaterialData.MaterialCode = row("MaterialCode")
@@ -150,12 +144,8 @@ Namespace POSInventoryPOROModule
                     item.UnitData.UnitLargeName = row("UnitLargeName")
                     item.Amount = row("Amount")
                     list.Add(item)
-                Next
-                Return True
-            Catch ex As Exception
-                resultText = ex.Message
-                Return False
-            End Try
+                End Sub,
+                resultText, New MySqlParameter("@DocumentID", docData.DocumentID), New MySqlParameter("@ShopID", docData.DocumentShopID), New MySqlParameter("@MaterialIDs", materialIDs))
         End Function
 
         Public Sub MaterialWithDocDetail_UpdateMaterialWithDocDetailForTransferRequest(ByVal item As MaterialWithDocDetail_Data, ByVal amount As Decimal)
