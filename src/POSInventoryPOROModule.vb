@@ -48,16 +48,10 @@ Namespace POSInventoryPOROModule
 
         Private objDB As CDBUtil
         Private objCnn As MySqlConnection
-        Private staffID As Integer
-        Private inventoryID As Integer
-        Private langID As Integer
 
         Public Sub New(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffID As Integer, ByVal inventoryID As Integer, ByVal langID As Integer)
             Me.objDB = objDB
             Me.objCnn = objCnn
-            Me.staffID = staffID
-            Me.inventoryID = inventoryID
-            Me.langID = langID
         End Sub
 
         Public Function LoadDocumentDetail(ByVal documentID As Integer, ByVal shopID As Integer, ByVal lockDocument As Boolean, ByRef loadDocumentID As Integer, ByRef loadDocumentShopID As Integer, ByRef docData As Document_Data, ByRef resultText As String) As Boolean
