@@ -147,6 +147,10 @@ Partial Public Class Inventory_AddMultiMaterials
                     JavaScriptString = closewindowScript
                     Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", JavaScriptString, True)
                 End Try
+            Else
+                condition.Visible = False
+                checkConHQ = False
+                msgResponse.Text = msgCheckHQ
             End If
         Else
             objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffID, InvId, langID)
@@ -291,7 +295,7 @@ Partial Public Class Inventory_AddMultiMaterials
         htmlText.Append("<th nowrap=" & Chr(34) & "nowrap" & Chr(34) & " style=" & Chr(34) & "width:10%;" & Chr(34) & ">" & lh3.Text & "</th>")
         htmlText.Append("<th nowrap=" & Chr(34) & "nowrap" & Chr(34) & " style=" & Chr(34) & "width:10%;" & Chr(34) & ">" & lh4.Text & "</th>")
         htmlText.Append("</tr>")
-        htmlText.Append("<thead>")
+        htmlText.Append("</thead>")
         htmlText.Append("<tbody>")
         If objData.Count > 0 Then
             totalRecord = objData.Count
@@ -319,8 +323,8 @@ Partial Public Class Inventory_AddMultiMaterials
                     trClass = 0
                 End If
                 htmlText.Append("<td style=" & Chr(34) & "text-align:center;" & Chr(34) & ">" & j + 1 & ".</td>")
-                htmlText.Append("<td>" & objData(j).MaterialData.MaterialCode & "</a></td>")
-                htmlText.Append("<td>" & objData(j).MaterialData.MaterialName & "</td>")
+                htmlText.Append("<td>" & HttpUtility.HtmlEncode(objData(j).MaterialData.MaterialCode) & "</a></td>")
+                htmlText.Append("<td>" & HttpUtility.HtmlEncode(objData(j).MaterialData.MaterialName) & "</td>")
                 htmlText.Append("<td style=" & Chr(34) & "text-align:center;" & Chr(34) & ">" & getCurrentStock(docData, objData(j).MaterialData.MaterialID, objData(j).MaterialData.AddUnitLargeID, InvId, j) & "</td>")
 
                 If objData(j).Amount <> 0 Then
@@ -328,7 +332,7 @@ Partial Public Class Inventory_AddMultiMaterials
                 Else
                     htmlText.Append("<td style=" & Chr(34) & "text-align:center;" & Chr(34) & "><input class=" & Chr(34) & "txtMV" & Chr(34) & " name=" & Chr(34) & "txt_" & j & Chr(34) & " type=" & Chr(34) & "text" & Chr(34) & " id=" & Chr(34) & "txt_" & j & Chr(34) & " style=" & Chr(34) & "width:100%;" & Chr(34) & " value=" & Chr(34) & Chr(34) & "><input name=" & Chr(34) & "hdf_m_" & j & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_m_" & j & Chr(34) & " value=" & Chr(34) & objData(j).Amount.ToString(materialFormat, InvC) & Chr(34) & "> <input name=" & Chr(34) & "hdf_mid_" & j & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_mid_" & j & Chr(34) & " value=" & Chr(34) & objData(j).MaterialData.MaterialID & Chr(34) & "> </td>")
                 End If
-                htmlText.Append("<td>" & objData(j).UnitData.UnitLargeName & "</td>")
+                htmlText.Append("<td>" & HttpUtility.HtmlEncode(objData(j).UnitData.UnitLargeName) & "</td>")
                 htmlText.Append("</tr>")
             Next
         End If
@@ -373,6 +377,7 @@ Partial Public Class Inventory_AddMultiMaterials
 
     Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Unload
         objCnn.Close()
+        objCnnHQ.Close()
     End Sub
     ''' <summary>
     ''' Lists the select material detail.
@@ -619,7 +624,7 @@ Partial Public Class Inventory_AddMultiMaterials
                                         UpdateMaterialWithDocDetailForTransferRequest(groupOfMaterialID, docMaterialIndex, materialAmount, errMsg)
                                     End If
                                 Catch ex As Exception
-                                    checkStock = True
+                                    checkStock = False
                                 End Try
                             Else
                                 groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
@@ -672,6 +677,7 @@ Partial Public Class Inventory_AddMultiMaterials
         Try
             dtCurrentStock = ClsWebInventory.Documents.CreateDummyCurrentStockByMaterial(objDB, objCnn, startDate, endDate, docData.DocumentShopID, materialID)
         Catch ex As Exception
+            dtCurrentStock.Columns.Add("productid")
         End Try
 
         Dim filter As String = ""
@@ -694,14 +700,14 @@ Partial Public Class Inventory_AddMultiMaterials
                         unitID = ListMaterialUnit(i).UnitLargeID
                         defaultPrice = ListMaterialUnit(i).DefaultPrice
                         currentStock = ((SStock * ListMaterialUnit(i).UnitLargeRatio) / ListMaterialUnit(i).UnitSmallRatio)
-                        fstock = "<span style=" & Chr(34) & "color:blue;" & Chr(34) & ">" & currentStock.ToString(materialFormat, InvC) & " " & ListMaterialUnit(i).UnitLargeName & "</span><input name=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " value=" & Chr(34) & currentStock.ToString(materialFormat, InvC) & Chr(34) & ">"
+                        fstock = "<span style=" & Chr(34) & "color:blue;" & Chr(34) & ">" & currentStock.ToString(materialFormat, InvC) & " " & HttpUtility.HtmlEncode(ListMaterialUnit(i).UnitLargeName) & "</span><input name=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " value=" & Chr(34) & currentStock.ToString(materialFormat, InvC) & Chr(34) & ">"
                     End If
                 Else
                     If ListMaterialUnit(i).IsDefault Then
                         unitID = ListMaterialUnit(i).UnitLargeID
                         defaultPrice = ListMaterialUnit(i).DefaultPrice
                         currentStock = ((SStock * ListMaterialUnit(i).UnitLargeRatio) / ListMaterialUnit(i).UnitSmallRatio)
-                        fstock = "<span  style=" & Chr(34) & "color:blue;" & Chr(34) & ">" & currentStock.ToString(materialFormat, InvC) & " " & ListMaterialUnit(i).UnitLargeName & "</span><input name=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " value=" & Chr(34) & currentStock.ToString(materialFormat, InvC) & Chr(34) & ">"
+                        fstock = "<span  style=" & Chr(34) & "color:blue;" & Chr(34) & ">" & currentStock.ToString(materialFormat, InvC) & " " & HttpUtility.HtmlEncode(ListMaterialUnit(i).UnitLargeName) & "</span><input name=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " type=" & Chr(34) & "hidden" & Chr(34) & " id=" & Chr(34) & "hdf_st_" & mIndex & Chr(34) & " value=" & Chr(34) & currentStock.ToString(materialFormat, InvC) & Chr(34) & ">"
                     End If
                 End If
             Next

@@ -17,6 +17,13 @@ Public Class BranchTests
     Public Sub OnlineModeOpensThroughTheStoredServer()
         SetHQ(1, "127.0.0.1")
         Assert.Contains("<td>Pork</td><td style=""text-align:center;""><span  style=""color:blue;"">10.0000 kg", Window.Open(2, 2, 2).Html)
+
+        Dim connected = Function() CInt(Window.Sql("SELECT COUNT(*) FROM information_schema.PROCESSLIST"))
+        Dim before = connected()
+        For i As Integer = 1 To 12
+            Window.Open(2, 2, 2)
+        Next
+        Assert.InRange(connected(), 0, before + 1)
     End Sub
 
     <Fact>

@@ -24,6 +24,14 @@ Public Class OpenWindowTests
         html = Window.Open(1, 2, 2).PostBack("ddlMaterialDept", "ddlMaterialDept", "2")
         Assert.Contains("<td>M003</a></td><td>Cabbage</td>", html)
         Assert.DoesNotContain("Pork", html)
+
+        Window.Sql("UPDATE materials SET MaterialCode='M<3>', MaterialName='Salt & Pepper' WHERE MaterialID=3")
+        Try
+            html = Window.Open(1, 2, 2).PostBack("ddlMaterialDept", "ddlMaterialDept", "2")
+            Assert.Contains("<td>M&lt;3&gt;</a></td><td>Salt &amp; Pepper</td>", html)
+        Finally
+            Window.Sql("UPDATE materials SET MaterialCode='M003', MaterialName='Cabbage' WHERE MaterialID=3")
+        End Try
     End Sub
 
     <Fact>
