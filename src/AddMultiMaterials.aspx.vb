@@ -188,15 +188,15 @@ Partial Public Class Inventory_AddMultiMaterials
                     End If
                     Dim strResult As New List(Of MaterialWithDocDetail_Data)
                     Dim groupOfMaterialID As String = ""
-                    groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
+                    groupOfMaterialID = GroupOfMaterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
                     UpdateMaterialWithDocDetailForTransferRequest(groupOfMaterialID, materialIndex, materialAmount, errMsg)
                 End If
             Else
                 Dim objResult As New List(Of MaterialWithDocDetail_Data)
                 Dim resultText As String = ""
                 LoadMaterialGroup(docData)
-                LoadMeterialDept(docData, ddlMaterialGroup.SelectedValue)
-                resultText = GroupOFMeterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
+                LoadMaterialDept(docData, ddlMaterialGroup.SelectedValue)
+                resultText = GroupOfMaterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
                 objResult = ListSelectMaterialDetail(resultText, errMsg)
                 ShowReport(objResult, docData)
             End If
@@ -207,7 +207,7 @@ Partial Public Class Inventory_AddMultiMaterials
                 LoadNewDocument(documentShopID, documentID, errMsg)
                 Dim objResult As New List(Of MaterialWithDocDetail_Data)
                 Dim resultText As String = ""
-                resultText = GroupOFMeterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
+                resultText = GroupOfMaterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
                 objResult = ListSelectMaterialDetail(resultText, errMsg)
                 ShowReport(objResult, docData)
 
@@ -399,7 +399,7 @@ Partial Public Class Inventory_AddMultiMaterials
     ''' <param name="resultText">The result text.</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GroupOFMeterialListForMultiAddMaterials(ByVal materialGroupID As Integer, ByVal materialDept As Integer, ByRef resultText As String) As String
+    Public Function GroupOfMaterialListForMultiAddMaterials(ByVal materialGroupID As Integer, ByVal materialDept As Integer, ByRef resultText As String) As String
         Dim objMaterialListData As New List(Of ListMaterialDetail_Data)
         Dim strResult As String = ""
         If objInv.Material_ListMaterial(materialGroupID, materialDept, docData, objMaterialListData, resultText) Then
@@ -416,7 +416,7 @@ Partial Public Class Inventory_AddMultiMaterials
             strResult = "-1"
         End If
 
-        GroupOFMeterialListForMultiAddMaterials = strResult
+        GroupOfMaterialListForMultiAddMaterials = strResult
     End Function
     ''' <summary>
     ''' Loads the material group.
@@ -468,12 +468,12 @@ Partial Public Class Inventory_AddMultiMaterials
 
     End Sub
     ''' <summary>
-    ''' Loads the meterial dept.
+    ''' Loads the material dept.
     ''' </summary>
     ''' <param name="docData">The doc data.</param>
     ''' <param name="materialGroupID">The material group ID.</param>
     ''' <remarks></remarks>
-    Public Sub LoadMeterialDept(ByVal docData As Document_Data, ByVal materialGroupID As Integer)
+    Public Sub LoadMaterialDept(ByVal docData As Document_Data, ByVal materialGroupID As Integer)
         Dim item As ListItem
         Dim resultText As String = ""
         Dim errMsg As String = ""
@@ -526,9 +526,9 @@ Partial Public Class Inventory_AddMultiMaterials
         Dim errMsg As String = ""
         Dim resultText As String = ""
         LoadNewDocument(CInt(Request.QueryString("DocumentShopID")), CInt(Request.QueryString("DocumentID")), errMsg)
-        LoadMeterialDept(docData, ddlMaterialGroup.SelectedValue)
+        LoadMaterialDept(docData, ddlMaterialGroup.SelectedValue)
         Dim objResult As New List(Of MaterialWithDocDetail_Data)
-        resultText = GroupOFMeterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
+        resultText = GroupOfMaterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
         objResult = ListSelectMaterialDetail(resultText, errMsg)
         ShowReport(objResult, docData)
     End Sub
@@ -542,7 +542,7 @@ Partial Public Class Inventory_AddMultiMaterials
         Dim objResult As New List(Of MaterialWithDocDetail_Data)
         Dim resultText As String = ""
         Dim materialGroupID As String = ""
-        resultText = GroupOFMeterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
+        resultText = GroupOfMaterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
         objResult = ListSelectMaterialDetail(resultText, errMsg)
         ShowReport(objResult, docData)
     End Sub
@@ -620,18 +620,18 @@ Partial Public Class Inventory_AddMultiMaterials
                                         checkStock = False
                                     Else
                                         checkStock = True
-                                        groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
+                                        groupOfMaterialID = GroupOfMaterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
                                         UpdateMaterialWithDocDetailForTransferRequest(groupOfMaterialID, docMaterialIndex, materialAmount, errMsg)
                                     End If
                                 Catch ex As Exception
                                     checkStock = False
                                 End Try
                             Else
-                                groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
+                                groupOfMaterialID = GroupOfMaterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
                                 UpdateMaterialWithDocDetailForTransferRequest(groupOfMaterialID, docMaterialIndex, materialAmount, errMsg)
                             End If
                         Else
-                            groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
+                            groupOfMaterialID = GroupOfMaterialListForMultiAddMaterials(materialGroup, materialDept, errMsg)
                             UpdateMaterialWithDocDetailForTransferRequest(groupOfMaterialID, docMaterialIndex, materialAmount, errMsg)
                         End If
                     End If
@@ -643,8 +643,8 @@ Partial Public Class Inventory_AddMultiMaterials
 
         Dim strResult As String = ""
         LoadNewDocument(CInt(Request.QueryString("DocumentShopID")), CInt(Request.QueryString("DocumentID")), errMsg)
-        LoadMeterialDept(docData, ddlMaterialGroup.SelectedValue)
-        groupOfMaterialID = GroupOFMeterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
+        LoadMaterialDept(docData, ddlMaterialGroup.SelectedValue)
+        groupOfMaterialID = GroupOfMaterialListForMultiAddMaterials(ddlMaterialGroup.SelectedValue, ddlMaterialDept.SelectedValue, errMsg)
         objData = ListSelectMaterialDetail(groupOfMaterialID, errMsg)
         Dim sqlInsertCurrentStock As New StringBuilder
         For index As Integer = 0 To objData.Count - 1
