@@ -34,7 +34,7 @@ Partial Public Class Inventory_AddMultiMaterials
     Dim staffRoleID As Integer = 2
     Dim documentID As Integer = 0
     Dim documentShopID As Integer = 0
-    Dim requestFormID As String = CStr(0)
+    Dim requestFormID As String = "0"
     Dim documentTypeID As Integer = 0
     Dim RequestDocumentTypeID As Integer = 0
     Dim TranferDocumentTypeID As Integer = 3
@@ -300,18 +300,18 @@ Partial Public Class Inventory_AddMultiMaterials
         If objData.Count > 0 Then
             totalRecord = objData.Count
             hdfTotalrecord.Value = objData.Count
-            totalPage = CInt(Convert.ToDouble(String.Format("{0:N}", Math.Ceiling(totalRecord / pageSize))))
+            totalPage = CInt(Math.Ceiling(totalRecord / pageSize))
             'select page
             If displayIndex > totalPage Then
                 displayIndex = totalPage
-                pageIndex = (totalPage - 1) * Convert.ToInt32(pageSize)
+                pageIndex = (totalPage - 1) * pageSize
             Else
-                pageIndex = (displayIndex - 1) * Convert.ToInt32(pageSize)
+                pageIndex = (displayIndex - 1) * pageSize
             End If
             If displayIndex = totalPage Then
-                endRecord = Convert.ToInt32(totalRecord) - 1
+                endRecord = totalRecord - 1
             Else
-                endRecord = pageIndex + (Convert.ToInt32(pageSize) - 1)
+                endRecord = pageIndex + (pageSize - 1)
             End If
 
             For j As Integer = pageIndex To endRecord
