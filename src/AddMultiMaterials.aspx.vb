@@ -135,17 +135,13 @@ Partial Public Class Inventory_AddMultiMaterials
                         condition.Visible = False
                         checkConHQ = False
                         msgResponse.Text = msgCheckHQ
-                        Dim JavaScriptString As String = ""
-                        JavaScriptString = closewindowScript
-                        Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", JavaScriptString, True)
+                        Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", closewindowScript, True)
                     End If
                 Catch ex As Exception
                     condition.Visible = False
                     checkConHQ = False
                     msgResponse.Text = msgCheckHQ
-                    Dim JavaScriptString As String = ""
-                    JavaScriptString = closewindowScript
-                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", JavaScriptString, True)
+                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", closewindowScript, True)
                 End Try
             Else
                 condition.Visible = False
@@ -217,7 +213,6 @@ Partial Public Class Inventory_AddMultiMaterials
 
     Public Sub SetLanguage()
         Try
-            Dim lan_Const As Integer = 0
             Dim xmlfileName As String = "Language02.xml"
             Dim langDirectory As String = Request.PhysicalApplicationPath
             langDirectory &= "\Resources\"
@@ -226,7 +221,7 @@ Partial Public Class Inventory_AddMultiMaterials
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10009, 1, -1, langID, langDirectory)
             btnClosewindow.InnerText = ListLangData(2).Lang
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10009, 2, -1, langID, langDirectory)
-            lb1.Text = ListLangData(lan_Const).Lang
+            lb1.Text = ListLangData(0).Lang
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10009, 3, -1, langID, langDirectory)
             lh1.Text = ListLangData(0).Lang
             lh2.Text = ListLangData(1).Lang
@@ -652,7 +647,6 @@ Partial Public Class Inventory_AddMultiMaterials
             sqlInsertCurrentStock.Append("update docdetail set ExtraText1='" & MySqlHelper.EscapeString(currentStock) & "' where productid=" & objData(index).MaterialData.MaterialID & " and documentid=" & docData.DocumentID & " and shopid=" & docData.DocumentShopID & ";")
         Next
         If sqlInsertCurrentStock.ToString <> "" Then
-            Dim test As String = sqlInsertCurrentStock.ToString
             objDB.sqlExecute(sqlInsertCurrentStock.ToString, objCnn)
         End If
 
