@@ -114,7 +114,6 @@ Partial Public Class Inventory_AddMultiMaterials
         If headHQOrBranch = 1 Then
             Dim listIP As New List(Of IPConnection_Data)
             Dim checkOnline As Integer
-            listIP = Shops.GetIPConnection(objDB, objCnn, 1, errMsg) ''Get IPConnection
             checkOnline = 0
             listIP = Shops.GetIPConnection(objDB, objCnn, 1, errMsg) ''Get IPConnection
             checkOnline = Documents.CheckRequestOnlineMode(objDB, objCnn, 17) ''Get Request Server Online mode
@@ -602,9 +601,7 @@ Partial Public Class Inventory_AddMultiMaterials
                 materialDept = CInt(ddlMaterialDept.SelectedValue)
                 materialGroup = CInt(ddlMaterialGroup.SelectedValue)
                 If IsNumeric(amount) Then
-                    If IsNumeric(amount) Then
-                        materialAmount = CDec(amount)
-                    End If
+                    materialAmount = CDec(amount)
                     If materialAMount_OLD <> materialAmount Then
                         If materialAmount > PQty Then
                             If REQid = "AddReduceStock_New" Then
