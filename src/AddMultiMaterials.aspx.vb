@@ -588,7 +588,7 @@ Partial Public Class Inventory_AddMultiMaterials
         Dim groupOfMaterialID As String = ""
         REQid = Request.QueryString("requestFormID")
         Dim checkStock As Boolean = True
-        Dim viewFunction As String = REQid & ".aspx?Action=2" & pms_url
+        Dim viewFunction As String = REQid & ".aspx?Action=" & ActionForm.LoadNewDocument & pms_url
         Dim objData As New List(Of MaterialWithDocDetail_Data)
 
         If CDbl(hdfTotalrecord.Value) > 0 Then
