@@ -580,7 +580,7 @@ Partial Public Class Inventory_AddMultiMaterials
         Dim materialDept As Integer = 0
         Dim materialGroup As Integer = 0
         Dim currentStock As String
-        Dim materialAMount_OLD As Decimal = 0
+        Dim materialAmount_OLD As Decimal = 0
         Dim PQty As Decimal = 0
         Dim docDetailID As String = ""
 
@@ -595,14 +595,14 @@ Partial Public Class Inventory_AddMultiMaterials
             For i As Integer = 0 To CDbl(hdfTotalrecord.Value) - 1
                 docMaterialIndex = i
                 amount = Request.Form("txt_" & i)
-                materialAMount_OLD = Request.Form("hdf_m_" & i)
+                materialAmount_OLD = Request.Form("hdf_m_" & i)
                 materialID = CInt(Request.Form("hdf_mid_" & i))
                 PQty = CDec(Request.Form("hdf_st_" & i))
                 materialDept = CInt(ddlMaterialDept.SelectedValue)
                 materialGroup = CInt(ddlMaterialGroup.SelectedValue)
                 If IsNumeric(amount) Then
                     materialAmount = CDec(amount)
-                    If materialAMount_OLD <> materialAmount Then
+                    If materialAmount_OLD <> materialAmount Then
                         If materialAmount > PQty Then
                             If REQid = "AddReduceStock_New" Then
                                 Dim dtMovementStock As New DataTable
